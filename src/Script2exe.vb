@@ -14,7 +14,7 @@ Class Script2exe
         If args.Length = 0 Then
         Else
             For Each a As String In args
-                cmdLine1 &= " " & a
+                cmdLine1 &= " """ & a & """"
             Next
         End If
         psi = New ProcessStartInfo(cmdLine2)
@@ -41,7 +41,7 @@ Class Script2exe
             p = Process.Start(psi)
             p.StandardInput.WriteLine("BEGIN {")
             p.StandardInput.WriteLine("    # HTMLヘッダー：文字化け対策とレイアウトの再固定")
-            p.StandardInput.WriteLine("    print ""<html><head><meta charset='UTF-8'>""")
+            p.StandardInput.WriteLine("    print ""<html><head><meta charset='Shift_JIS'>""")
             p.StandardInput.WriteLine("    print ""<style>""")
             p.StandardInput.WriteLine("    print ""  html, body { margin: 0; padding: 0; background-color: #f4f7f9; text-align: left; }""")
             p.StandardInput.WriteLine("    print ""  pre { """)

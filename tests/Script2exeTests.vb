@@ -7,6 +7,10 @@ Imports Xunit
 Public Class Script2exeTests
     Private Shared ReadOnly Root As String = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "..", "..", "..", ".."))
 
+    Shared Sub New()
+        Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
+    End Sub
+
     Private Shared Function Run(pathVar As String, input As String, ParamArray args() As String) As String()
         Dim tmp As String = Directory.CreateTempSubdirectory().FullName
         Dim psi As New ProcessStartInfo("mono")
@@ -21,6 +25,7 @@ Public Class Script2exeTests
         psi.RedirectStandardOutput = True
         psi.RedirectStandardError = True
         psi.StandardInputEncoding = New UTF8Encoding(False)
+        psi.StandardOutputEncoding = Encoding.GetEncoding(932)
         Dim p As Process = Process.Start(psi)
         p.StandardInput.Write(input)
         p.StandardInput.Close()
@@ -42,6 +47,7 @@ Public Class Script2exeTests
             "1 [ボルト]と「ナット」" & vbLf &
             "■ 消える行" & vbLf &
             "2 「ボルト」と♪[ボルト]、♪1「ナット」、♪?[座金] a<b & c>d" & vbLf)
+        Assert.StartsWith("<html><head><meta charset='Shift_JIS'>", report)
         Assert.Contains("<h1>特許請求の範囲チェックレポート</h1>", report)
         Assert.Contains("1 <span class=""blue"" id=""id1"">[ボルト]</span>と<span class=""blue"" id=""id2"">「ナット」</span>" & vbLf &
             "2 <a href=""#id1""><span class=""blue"">「ボルト」</span></a>と" &
@@ -54,8 +60,7 @@ Public Class Script2exeTests
 
     <Fact>
     Sub Job2_ArgumentsGoToMawkBeforeRedirectedInput()
-        Dim file As String = Path.GetTempFileName()
-        Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
+        Dim file As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName() & " claims.txt")
         System.IO.File.WriteAllText(file, "[ボルト]" & vbLf, Encoding.GetEncoding(932))
         Dim report As String = WithStubs("[ナット]" & vbLf, "-v", "id_cnt=4", file)
         System.IO.File.Delete(file)
