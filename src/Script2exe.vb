@@ -4,8 +4,8 @@ Imports System.Text
 
 Class Script2exe
     Public Shared Sub Main(ByVal args() As String)
-        Dim cmdLine1 As String = " -f - "
-        Dim cmdLine2 As String = "mawk.exe"
+        Dim mawkArgs As String = " -f - "
+        Dim mawkExe As String = "mawk.exe"
         Dim argvTempFn, stdin, thisExeFn As String
         Dim psi As ProcessStartInfo
         Dim tversion As String = " {1.3.3 Adaptation for MBCS (P. yedoensis R28) by KIMURA Koichi} "
@@ -14,11 +14,11 @@ Class Script2exe
         If args.Length = 0 Then
         Else
             For Each a As String In args
-                cmdLine1 &= " """ & a & """"
+                mawkArgs &= " """ & a & """"
             Next
         End If
-        psi = New ProcessStartInfo(cmdLine2)
-        psi.Arguments = cmdLine1
+        psi = New ProcessStartInfo(mawkExe)
+        psi.Arguments = mawkArgs
         psi.UseShellExecute = False
         psi.RedirectStandardInput = True
         stdin = Nothing
@@ -34,7 +34,7 @@ Class Script2exe
             stdin = Console.In.ReadToEnd
             sw.Write(stdin)
             sw.Close()
-            psi.Arguments = cmdLine1 & " """ & argvTempFn & """"
+            psi.Arguments = mawkArgs & " """ & argvTempFn & """"
         End If
         thisExeFn = Path.GetFileName(System.Reflection.Assembly.GetExecutingAssembly().Location)
         Try
@@ -146,8 +146,8 @@ Class Script2exe
             p.WaitForExit()
         Catch ex As Exception
             Console.WriteLine(ex.Message)
-            Console.Error.WriteLine(thisExeFn & "の実行には" & ChrW(&H3000) & cmdLine2 & ChrW(&H3000) & "が必要です。")
-            Console.Error.WriteLine(cmdLine2 & tversion & " expected for this EXE.")
+            Console.Error.WriteLine(thisExeFn & "の実行には" & ChrW(&H3000) & mawkExe & ChrW(&H3000) & "が必要です。")
+            Console.Error.WriteLine(mawkExe & tversion & " expected for this EXE.")
         End Try
         ' This uses the same condition as creation, so only a created temp file is deleted, even
         ' after a failed start.
