@@ -6,7 +6,7 @@ Class Script2exe
     Public Shared Sub Main(ByVal args() As String)
         Dim mawkArgs As String = " -f - "
         Dim mawkExe As String = "mawk.exe"
-        Dim argvTempFn, stdin, thisExeFn As String
+        Dim argvTempFn, thisExeFn As String
         Dim psi As ProcessStartInfo
         Dim tversion As String = " {1.3.3 Adaptation for MBCS (P. yedoensis R28) by KIMURA Koichi} "
         Dim p As Process = Nothing
@@ -21,7 +21,6 @@ Class Script2exe
         psi.Arguments = mawkArgs
         psi.UseShellExecute = False
         psi.RedirectStandardInput = True
-        stdin = Nothing
         argvTempFn = Nothing
         p = Nothing
         ' Mawk reads its program from its own standard input ("-f -"), so the claim text cannot
@@ -31,8 +30,7 @@ Class Script2exe
             argvTempFn = Path.GetTempFileName
             ' Whatever encoding the input arrived in, the data file is written as Shift_JIS.
             Dim sw As New StreamWriter(argvTempFn, False, System.Text.Encoding.GetEncoding("Shift_JIS"))
-            stdin = Console.In.ReadToEnd
-            sw.Write(stdin)
+            sw.Write(Console.In.ReadToEnd)
             sw.Close()
             psi.Arguments = mawkArgs & " """ & argvTempFn & """"
         End If
