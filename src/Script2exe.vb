@@ -11,8 +11,7 @@ Class Script2exe
         Dim tversion As String = " {1.3.3 Adaptation for MBCS (P. yedoensis R28) by KIMURA Koichi} "
         Dim p As Process = Nothing
         ' With no arguments, mawk gets only "-f -" plus the data file, if there is one.
-        If args.Length = 0 Then
-        Else
+        If args.Length <> 0 Then
             For Each a As String In args
                 mawkArgs &= " """ & a & """"
             Next
